@@ -1,8 +1,5 @@
 Imports Exa.OBERON.Devices.FiscalModule.Driver_FiscalModule_UniversalInterface
 
-' The device stand-in is set up through environment variables, so no two tests may run at once.
-<Assembly: CollectionBehavior(DisableTestParallelization:=True)>
-
 ''' <summary>
 ''' Creates the driver as the host does and reads what reached the device stand-in.
 ''' </summary>
