@@ -32,4 +32,14 @@ Public Class CommunicationTests
         Assert.False(Driver.Communication_IsOpen)
     End Sub
 
+    <Fact>
+    Public Sub Dispose_Closes_An_Open_Connection()
+        Dim Driver = Open_Driver()
+
+        CType(Driver, IDisposable).Dispose()
+
+        Assert.False(Driver.Communication_IsOpen)
+        Assert.Equal("Disconnect|", Device_Log().Last())
+    End Sub
+
 End Class

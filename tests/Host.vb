@@ -37,6 +37,16 @@ Friend Module Host
         Return Driver
     End Function
 
+    ''' <summary>z_Communication connected on port 3 to a device as New_Driver sets it up.</summary>
+    Friend Function Open_Device(ParamArray Table_Lines() As String) As z_Communication
+        New_Driver(Table_Lines)
+        Dim Device As New z_Communication()
+        Device.Initialize(True, 3, 9600)
+        Assert.Equal(0, Device.Open())
+        File.Delete(Log_Path)
+        Return Device
+    End Function
+
     ''' <summary>The calls that reached the device, name|params, without the reads of replies.</summary>
     Friend Function Device_Log() As String()
         If Not File.Exists(Log_Path) Then Return {}
