@@ -15,7 +15,7 @@ Module Program
 
     Private Const Usage As String = "usage: Example [--port N] [--cashier NAME] COMMAND" & vbNewLine &
         "  info | open | display ROW1 ROW2 | drawer | print TEXT (\n breaks a line)" & vbNewLine &
-        "  copy last|interval|znumber|id11 [yyyy-MM-dd HH:mm] | read TYPE | write TYPE | paymenttypes" & vbNewLine &
+        "  copy last|interval|znumber|id11 [yyyy-MM-dd HH:mm] | read TYPE | write TYPE [TEXT] | paymenttypes" & vbNewLine &
         "  inspection | journal | cashoutsupport | receipt ITEM... (ITEM = name:quantity:price:vat[:discount])" & vbNewLine &
         "  report TYPE | cashin AMOUNT [TEXT] | cashout AMOUNT [TEXT]"
 
@@ -74,6 +74,8 @@ Module Program
                 Show_Fiscal_Data()
                 Return Answer
             Case "write"
+                ' The host's part: the header's user lines it would take from its settings.
+                If Word(2) <> "" Then Driver.Fiscal_Data.Text_Header.Header_UserSection = Word(2).Replace("\n", vbNewLine)
                 Return Driver.Fiscal_Data_Write(Parse(Of enm_Fiscal_Data_Write)(Word(1)))
             Case "paymenttypes"
                 Return Driver.Fiscal_Data_Write_PaymentType(Driver.Bill_PaymentType)
