@@ -1169,8 +1169,7 @@ Public Class z_Communication
 
 
         ' The layout is day, month, four-digit year, hour and minute with no separators, 12
-        ' characters in all. Seconds are not sent. The order is day first, unlike the
-        ' year-first text that GetDateTime parses, so the two must not share a format string.
+        ' characters in all, the same as GetDateTime reads. Seconds are not sent.
         ' The year is not padded, so only four-digit years keep the length at 12.
         params = (day).ToString("00") & (month).ToString("00") & year.ToString & (hour).ToString("00") & (minutes).ToString("00")
 
@@ -1191,11 +1190,10 @@ Public Class z_Communication
         If result <> 0 Then Return result
 
         ' The device answers in the second tab field. The first 12 characters are read as
-        ' two-digit year, month, day, hour, minute and second. If that text does not match,
-        ' TryParseExact writes DateTime.MinValue into p_dateTime, which replaces the
-        ' DateTime.Now set above, and the method still returns 0. Substring throws when the
-        ' field is shorter than 12 characters, and the index throws when there is no tab.
-        DateTime.TryParseExact(returnedData.Split(CType(vbTab, Char))(1).Substring(0, 12), "yyMMddHHmmss", System.Globalization.CultureInfo.InvariantCulture, Globalization.DateTimeStyles.None, p_dateTime)
+        ' day, month, four-digit year, hour and minute. If that text does not match, the
+        ' method returns -1. Substring throws when the field is shorter than 12 characters,
+        ' and the index throws when there is no tab.
+        If Not DateTime.TryParseExact(returnedData.Split(CType(vbTab, Char))(1).Substring(0, 12), "ddMMyyyyHHmm", System.Globalization.CultureInfo.InvariantCulture, Globalization.DateTimeStyles.None, p_dateTime) Then Return -1
 
         Return 0
     End Function
