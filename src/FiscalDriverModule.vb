@@ -638,9 +638,8 @@ Partial Friend Module FiscalDriverModule
                     ' VAT type setting, the returnable-package flag and the invoice flag.
                     EX = Print_VAT_Line(Fiscal_Data, Bill_Item.VAT_Rate, _OBERON_ApplicationSettings.VAT_Type, Bill_Item.ReturnablePackage, FPTv.Payment_Invoice, VatRate)
                     If EX.Result = False Then
-                        ' This Return leaves the single-pass block directly, so ResetPrinter below
-                        ' is not called for a VAT code failure.
-                        Return mod_Exceptions.Get("PRICE_VAT_CODE %_SELECT_ERROR: " & Bill_Item.Name & ", VAT = " & Bill_Item.VAT_Rate & " %", EX, 0, mod_Exceptions.ExaException.enm_ExceptionTypes.[Error])
+                        Bill_Compute = mod_Exceptions.Get("PRICE_VAT_CODE %_SELECT_ERROR: " & Bill_Item.Name & ", VAT = " & Bill_Item.VAT_Rate & " %", EX, 0, mod_Exceptions.ExaException.enm_ExceptionTypes.[Error])
+                        Exit Do
                     End If
 
                     ' A discounted Cash_Receipt item is sent at its full price, and the discount
@@ -720,11 +719,11 @@ Partial Friend Module FiscalDriverModule
                         Return mod_Exceptions.Get("FISCAL_BILL_ITEM_ADD_INKASIRANUTI : " & Bill_Item.Name & "!", EX, 0, mod_Exceptions.ExaException.enm_ExceptionTypes.[Error])
                     End If
 
-                    ' The item notice is printed right after its sale line. A failure here returns
-                    ' without resetting the printer.
+                    ' The item notice is printed right after its sale line.
                     EX = Print_Lines(Bill_Item.Notice)
                     If EX.Result = False Then
-                        Return mod_Exceptions.Get(EX)
+                        Bill_Compute = mod_Exceptions.Get(EX)
+                        Exit Do
                     End If
 
 
