@@ -1542,8 +1542,8 @@ Partial Friend Module FiscalDriverModule
                     PrintText = Lines.Split(vbNewLine)
 
 
-                    ' Once the non-fiscal document is open, a failing line returns before
-                    ' EndNonFiscal, so the document stays open on the device.
+                    ' Once the non-fiscal document is open, a failing line ends it before the
+                    ' method returns the line's error.
                     ReturnCode = GalteDorFiscalUniversalDriver.BeginNonFiscal
                     If ReturnCode <> 0 Then
                         EX.Result = False
@@ -1578,6 +1578,7 @@ Partial Friend Module FiscalDriverModule
                                     EX.Result = False
                                     EX.ErrNumber = ReturnCode
                                     EX.Description = "Device error: " & CStr(ReturnCode) & " - " & GalteDorFiscalUniversalDriver.GetErrorString(ReturnCode)
+                                    GalteDorFiscalUniversalDriver.EndNonFiscal(True)
                                     Return mod_Exceptions.Get(EX)
                                 End If
                             End If

@@ -48,6 +48,17 @@ Public Class DeviceJobTests
     End Sub
 
     <Fact>
+    Public Sub NoFiscalDocument_Line_Refused_By_The_Device_Ends_The_Document_And_Answers_Its_Error()
+        Dim Driver = Open_Driver("PrintNormal|second|213|")
+
+        Dim Answer = Driver.Print_NoFiscalDocument("first" & vbNewLine & "second" & vbNewLine & "third")
+
+        Assert.False(Answer.Result)
+        Assert.Equal(213, Answer.ErrNumber)
+        Assert.Equal({"BeginNonFiscal|", "PrintNormal|first", "PrintNormal|second", "EndNonFiscal|1"}, Device_Log())
+    End Sub
+
+    <Fact>
     Public Sub NoFiscalDocument_Sends_Nothing_For_No_Text_Or_No_Printer()
         Dim Driver = Open_Driver()
 
