@@ -1469,7 +1469,7 @@ Public Class z_Communication
                 Dim pathFile = System.IO.Path.Combine(p_pathFolder, filename)
 
                 ' A failure to create the folder is swallowed. The write below then fails too,
-                ' and that error is also swallowed.
+                ' and returns -1.
                 If Not IO.Directory.Exists(p_pathFolder) Then
                     Try
                         IO.Directory.CreateDirectory(p_pathFolder)
@@ -1486,8 +1486,8 @@ Public Class z_Communication
                 Loop
 
 
-                ' Any write error is swallowed. The loop moves on to the next day, and the
-                ' method still reports 0.
+                ' A write error stops the export with -1. Files already written for earlier
+                ' days remain.
                 Try
                     ' Encoding.Default is the system ANSI code page, so non-ASCII journal text
                     ' is only stored faithfully if that code page covers it.
@@ -1499,6 +1499,7 @@ Public Class z_Communication
                         objWriter = Nothing
                     End If
                 Catch
+                    Return -1
                 End Try
 
             Next

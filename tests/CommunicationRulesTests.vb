@@ -67,7 +67,7 @@ Public Class CommunicationRulesTests
     End Sub
 
     <Fact>
-    Public Sub Journal_Is_Saved_A_File_A_Day_Without_Overwriting_One()
+    Public Sub Journal_Is_Saved_A_File_A_Day_Without_Overwriting_One_Or_Answers_A_Failed_Write()
         Dim Device = Open_Device()
         Dim Folder = Path.Combine(Path.GetTempPath(), Guid.NewGuid().ToString())
         Try
@@ -76,6 +76,8 @@ Public Class CommunicationRulesTests
 
             Assert.Equal({"BDT 20261214_003.txt", "BDT 20261214_003.txt(1"}, Directory.GetFiles(Folder).Select(Function(File) Path.GetFileName(File)).OrderBy(Function(Name) Name))
             Assert.Equal({"BIN 0001 RECEIPT 27", "BIN 0002 TOTAL 12.50", "BIN 0003 Z REPORT 14"}, File.ReadAllLines(Path.Combine(Folder, "BDT 20261214_003.txt")))
+
+            Assert.Equal(-1, Device.GetCompletJournal(1, Path.Combine(Folder, "BDT 20261214_003.txt", "journal")))
         Finally
             Directory.Delete(Folder, True)
         End Try
