@@ -1402,6 +1402,7 @@ Partial Friend Module FiscalDriverModule
                     Fiscal_Functions_Special.ExceptionType = mod_Exceptions.ExaException.enm_ExceptionTypes.ErrorInfo
                     Fiscal_Functions_Special.Description = "This function is not supported by the " & Fiscal_Module_Name & " module. Function: " & Function_Type & "!"
                     mod_Exceptions.Throw(Fiscal_Functions_Special.Description, 0)
+                    Exit Function
             End Select
 
             Fiscal_Functions_Special.Result = True
