@@ -1478,10 +1478,10 @@ Public Class z_Communication
                 End If
 
                 Dim nDublicateSave As Integer = 1
-                ' Existing files are never overwritten. A counter is appended to the name and
-                ' increased until a name that is not taken is found.
+                ' Existing files are never overwritten. A counter in brackets is put before the
+                ' extension and increased until a name that is not taken is found.
                 Do While System.IO.File.Exists(pathFile)
-                    pathFile = System.IO.Path.Combine(p_pathFolder, filename & "(" & nDublicateSave.ToString())
+                    pathFile = System.IO.Path.Combine(p_pathFolder, System.IO.Path.GetFileNameWithoutExtension(filename) & "(" & nDublicateSave.ToString() & ")" & System.IO.Path.GetExtension(filename))
                     nDublicateSave += 1
                 Loop
 

@@ -74,7 +74,7 @@ Public Class CommunicationRulesTests
             Assert.Equal(0, Device.GetCompletJournal(1, Folder))
             Assert.Equal(0, Device.GetCompletJournal(1, Folder))
 
-            Assert.Equal({"BDT 20261214_003.txt", "BDT 20261214_003.txt(1"}, Directory.GetFiles(Folder).Select(Function(File) Path.GetFileName(File)).OrderBy(Function(Name) Name))
+            Assert.Equal({"BDT 20261214_003(1).txt", "BDT 20261214_003.txt"}, Directory.GetFiles(Folder).Select(Function(File) Path.GetFileName(File)).OrderBy(Function(Name) Name))
             Assert.Equal({"BIN 0001 RECEIPT 27", "BIN 0002 TOTAL 12.50", "BIN 0003 Z REPORT 14"}, File.ReadAllLines(Path.Combine(Folder, "BDT 20261214_003.txt")))
 
             Assert.Equal(-1, Device.GetCompletJournal(1, Path.Combine(Folder, "BDT 20261214_003.txt", "journal")))
