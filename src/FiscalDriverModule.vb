@@ -373,31 +373,31 @@ Partial Friend Module FiscalDriverModule
                 StatusBar_Show("Export TXT journal", 0, False)
                 U = GalteDorFiscalUniversalDriver.ExportTxtJournal
                 If U <> 0 Then
-                    Balance.IsWarning = True
-                    EX.Description = "ExportTxtJournal error: " & CStr(U) & " - " & GalteDorFiscalUniversalDriver.GetErrorString(U)
+                    EX.IsWarning = True
+                    EX.Description = Balance.Description & "ExportTxtJournal error: " & CStr(U) & " - " & GalteDorFiscalUniversalDriver.GetErrorString(U)
                     Balance = mod_Exceptions.Get(EX)
                 End If
 
                 StatusBar_Show("Export BIN journal", 0, False)
                 U = GalteDorFiscalUniversalDriver.ExportBinJournal
                 If U <> 0 Then
-                    Balance.IsWarning = True
-                    EX.Description = "ExportBinJournal error: " & CStr(U) & " - " & GalteDorFiscalUniversalDriver.GetErrorString(U)
+                    EX.IsWarning = True
+                    EX.Description = Balance.Description & "ExportBinJournal error: " & CStr(U) & " - " & GalteDorFiscalUniversalDriver.GetErrorString(U)
                     Balance = mod_Exceptions.Get(EX)
                 End If
 
                 StatusBar_Show("Clear journal", 0, False)
                 U = GalteDorFiscalUniversalDriver.ClearTxtJournal
                 If U <> 0 Then
-                    Balance.IsWarning = True
-                    EX.Description = "ClearTxtJournal error: " & CStr(U) & " - " & GalteDorFiscalUniversalDriver.GetErrorString(U)
+                    EX.IsWarning = True
+                    EX.Description = Balance.Description & "ClearTxtJournal error: " & CStr(U) & " - " & GalteDorFiscalUniversalDriver.GetErrorString(U)
                     Balance = mod_Exceptions.Get(EX)
                 End If
 
                 U = GalteDorFiscalUniversalDriver.ClearBinJournal
                 If U <> 0 Then
-                    Balance.IsWarning = True
-                    EX.Description = "ClearBinJournal error: " & CStr(U) & " - " & GalteDorFiscalUniversalDriver.GetErrorString(U)
+                    EX.IsWarning = True
+                    EX.Description = Balance.Description & "ClearBinJournal error: " & CStr(U) & " - " & GalteDorFiscalUniversalDriver.GetErrorString(U)
                     Balance = mod_Exceptions.Get(EX)
                 End If
             End If
