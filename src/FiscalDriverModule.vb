@@ -112,9 +112,8 @@ Partial Friend Module FiscalDriverModule
 
                 ' Takes 4 characters starting at index 18 of the firmware text and compares them
                 ' as a number with 0.49. The text must be at least 22 characters long, or
-                ' Substring throws. The dot is turned into a comma before CDec, and CDec parses
-                ' using the current culture.
-                If CDec(Fiscal_Data.Firmware_Version.Substring(18, 4).Replace("."c, ","c)) >= 0.49 Then
+                ' Substring throws. The number is read with its dot, whatever the current culture.
+                If Decimal.Parse(Fiscal_Data.Firmware_Version.Substring(18, 4), System.Globalization.CultureInfo.InvariantCulture) >= 0.49 Then
                     Return True
                 Else
                     Return False
