@@ -1564,7 +1564,7 @@ Partial Friend Module FiscalDriverModule
                                 S = PrintText(Counter)
 
                                 If S.Length > Fiscal_Data.Fiscal_Const.Printer_Row_Lenght Then
-                                    S = S.Substring(1, CInt(Fiscal_Data.Fiscal_Const.Printer_Row_Lenght))
+                                    S = S.Substring(If(S(0) = vbLf, 1, 0), CInt(Fiscal_Data.Fiscal_Const.Printer_Row_Lenght))
                                 End If
                                 ' Strips the line feed left over from splitting on the carriage
                                 ' return alone.
