@@ -560,7 +560,7 @@ Partial Friend Module FiscalDriverModule
                 ' This cut keeps the printed line at Printer_Row_Lenght - 3 characters even when
                 ' the bill name alone is longer.
                 If Len(PaymentData) > (Fiscal_Data.Fiscal_Const.Printer_Row_Lenght - 3) Then
-                    PaymentData = ((Left(PaymentData, Fiscal_Data.Fiscal_Const.Printer_Row_Lenght - 3)))
+                    PaymentData = Left(PaymentData, Fiscal_Data.Fiscal_Const.Printer_Row_Lenght - 3)
 
                 End If
                 EX = Print_Lines(PaymentData)
@@ -737,7 +737,7 @@ Partial Friend Module FiscalDriverModule
                         RowText = Format_Point(Bill_Item.Discount, 2, False) & " %  " & Bill_Item.Unit & "  x" & Format_Point(Bill_Item.Price_WithVAT_Unit, 3, False)
                         ' The adjustment amount is the gap between the undiscounted and discounted
                         ' totals, taken as an absolute value.
-                        RowPrice = Format_Point(Math.Abs(Bill_Item.Price_WithVAT_WithoutDiscount - (Bill_Item.Price_WithVAT)), 3, False)
+                        RowPrice = Format_Point(Math.Abs(Bill_Item.Price_WithVAT_WithoutDiscount - Bill_Item.Price_WithVAT), 3, False)
 
 
                         mod_Debug.Console._Write("Test 1.20 Fiscal Bill Item Discount Add  Msg Handling ", String.Empty, "Task_Begin", cls_Console.enm_MessageTypes.Information, cls_Console.enm_CategoryTypes.FiscalModule)
@@ -898,7 +898,7 @@ Partial Friend Module FiscalDriverModule
                         EX = Journal_Master_Save_AT_SAVINGPATH(RecordCount_Bytes_Master)
                         If EX.Result = False Then
                             Bill_Compute.IsWarning = True
-                            Bill_Compute.Description = Bill_Compute.Description & ("JOURNAL_MASTER_NOT_EXPORTED_ERROR: " & EX.Description)
+                            Bill_Compute.Description = Bill_Compute.Description & "JOURNAL_MASTER_NOT_EXPORTED_ERROR: " & EX.Description
                         End If
                     End If
                 End If
@@ -1374,7 +1374,7 @@ Partial Friend Module FiscalDriverModule
             Fiscal_Functions_Special = mod_Exceptions.GetDefault
 
             Select Case Function_Type
-                Case CType(enmFiscalFunctions.FiscalInspection_Check, Integer)
+                Case enmFiscalFunctions.FiscalInspection_Check
                     Dim ReturnCode As Integer
                     Dim FiscalInspection_Check_Result As Integer
                     ReturnCode = GalteDorFiscalUniversalDriver.InspectionRequest_Get(FiscalInspection_Check_Result)
@@ -1564,12 +1564,12 @@ Partial Friend Module FiscalDriverModule
                                 S = PrintText(Counter)
 
                                 If S.Length > Fiscal_Data.Fiscal_Const.Printer_Row_Lenght Then
-                                    S = S.Substring(If(S(0) = vbLf, 1, 0), CInt(Fiscal_Data.Fiscal_Const.Printer_Row_Lenght))
+                                    S = S.Substring(If(S(0) = vbLf, 1, 0), Fiscal_Data.Fiscal_Const.Printer_Row_Lenght)
                                 End If
                                 ' Strips the line feed left over from splitting on the carriage
                                 ' return alone.
-                                S = S.Replace((vbCrLf), "")
-                                S = S.Replace((vbLf), "")
+                                S = S.Replace(vbCrLf, "")
+                                S = S.Replace(vbLf, "")
                                 If S.Length = 0 = False Then
                                     ReturnCode = GalteDorFiscalUniversalDriver.PrintNormal(S)
                                 End If

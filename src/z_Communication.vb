@@ -460,7 +460,7 @@ Public Class z_Communication
         ' stays False.
         If (m_serialPortCommunication = True) Then
             ' The mode byte 2 is passed as is. Port number and speed come from Initialize.
-            m_communicationHandle = ConnectRS232(m_skComPortNumber, m_skComPortSpeed, CByte(2))
+            m_communicationHandle = ConnectRS232(m_skComPortNumber, m_skComPortSpeed, 2)
             If (m_communicationHandle = 0) Then
                 ' No handle exists yet, so the error is read with handle 0.
                 Return GetLastComError(0)
@@ -583,14 +583,14 @@ Public Class z_Communication
 
         ' With an Integer first argument, this call resolves to the GalteDorComm.dll import, not
         ' to this three-argument overload.
-        result = (SendCommand(m_communicationHandle, p_commandName, p_commandParams))
+        result = SendCommand(m_communicationHandle, p_commandName, p_commandParams)
         If result <> 0 Then Return result
 
         ' Responses are read into a buffer of 2048 characters, so a longer reply cannot come
         ' back whole.
         Dim returnedBuffer As New StringBuilder(2048)
 
-        result = (GetLastCommandResponse(m_communicationHandle, returnedBuffer, returnedBuffer.Capacity))
+        result = GetLastCommandResponse(m_communicationHandle, returnedBuffer, returnedBuffer.Capacity)
         ' Only a negative result counts as failure here. Zero and positive values are treated
         ' as success.
         If result < 0 Then Return result
@@ -714,7 +714,7 @@ Public Class z_Communication
         Dim result As Integer
 
         ' The adjustment value is sent in thousandths, like item prices: 0.5 becomes 500.
-        result = (ItemAdjustNum(m_communicationHandle, p_type, p_description, FormatDecimalToInt(p_value, 3), p_vatId, p_preLine, p_posLine))
+        result = ItemAdjustNum(m_communicationHandle, p_type, p_description, FormatDecimalToInt(p_value, 3), p_vatId, p_preLine, p_posLine)
 
         If result <> 0 Then Return result
 
@@ -724,7 +724,7 @@ Public Class z_Communication
     Public Function PrintSubtotal(ByVal p_amount As Decimal, ByVal p_posLine As String) As Integer
         Dim result As Integer
 
-        result = (PrintSubtotalNum(m_communicationHandle, FormatDecimalToInt(p_amount, 3), p_posLine))
+        result = PrintSubtotalNum(m_communicationHandle, FormatDecimalToInt(p_amount, 3), p_posLine)
 
         If result <> 0 Then Return result
 
@@ -752,7 +752,7 @@ Public Class z_Communication
 
         ' Total and paid amounts are sent in thousandths. For example, 10.00 paid against 8.75
         ' sends 10000 and 8750.
-        result = (PaymentNum(m_communicationHandle, FormatDecimalToInt(p_totalValue, 3), FormatDecimalToInt(p_paymentValue, 3), typeValue, p_preLine, p_posLine))
+        result = PaymentNum(m_communicationHandle, FormatDecimalToInt(p_totalValue, 3), FormatDecimalToInt(p_paymentValue, 3), typeValue, p_preLine, p_posLine)
         If result <> 0 Then Return result
 
         Return 0
@@ -799,7 +799,7 @@ Public Class z_Communication
     Public Function EndFiscalReceipt(ByVal p_separation As Boolean) As Integer
         Dim result As Integer
 
-        result = (EndFiscalReceipt(m_communicationHandle, p_separation))
+        result = EndFiscalReceipt(m_communicationHandle, p_separation)
 
         If result <> 0 Then Return result
 
@@ -823,7 +823,7 @@ Public Class z_Communication
 
     Public Function EndNonFiscal(ByVal p_separation As Boolean) As Integer
         Dim result As Integer
-        result = (EndNonFiscal(m_communicationHandle, p_separation))
+        result = EndNonFiscal(m_communicationHandle, p_separation)
         If result <> 0 Then Return result
 
         Return (0)
@@ -1171,7 +1171,7 @@ Public Class z_Communication
         ' The layout is day, month, four-digit year, hour and minute with no separators, 12
         ' characters in all, the same as GetDateTime reads. Seconds are not sent.
         ' The year is not padded, so only four-digit years keep the length at 12.
-        params = (day).ToString("00") & (month).ToString("00") & year.ToString & (hour).ToString("00") & (minutes).ToString("00")
+        params = day.ToString("00") & month.ToString("00") & year.ToString & hour.ToString("00") & minutes.ToString("00")
 
         result = SendCommand("SetDateTime", params, returnedData)
         If result <> 0 Then Return result
@@ -1204,7 +1204,7 @@ Public Class z_Communication
         Dim returnedBuffer As New StringBuilder(2048)
         ' Config values are read and set with handle 0, not the connection handle. Only a
         ' negative result counts as failure.
-        result = (GetConfigValue(0, "LinkTransferTime", returnedBuffer, returnedBuffer.Capacity))
+        result = GetConfigValue(0, "LinkTransferTime", returnedBuffer, returnedBuffer.Capacity)
         If result < 0 Then Return result
 
         p_linkTransferTime = returnedBuffer.ToString
@@ -1215,7 +1215,7 @@ Public Class z_Communication
     '! SET LINK TRANSFER TIME 
     Public Function SetLinkTransferTime(ByVal p_linkTransferTime As String) As Integer
         Dim result As Integer
-        result = (SetConfigValue(0, "LinkTransferTime", p_linkTransferTime))
+        result = SetConfigValue(0, "LinkTransferTime", p_linkTransferTime)
         If result < 0 Then Return result
         Return 0
     End Function
@@ -1226,7 +1226,7 @@ Public Class z_Communication
         Dim returnedBuffer As New StringBuilder(2048)
         ' The key is passed exactly as spelled. Get and Set must use the same text, or they
         ' address different values.
-        result = (GetConfigValue(0, "ExtendResponceTime", returnedBuffer, returnedBuffer.Capacity))
+        result = GetConfigValue(0, "ExtendResponceTime", returnedBuffer, returnedBuffer.Capacity)
         If result < 0 Then Return result
 
         p_extendResponseTime = returnedBuffer.ToString
@@ -1236,7 +1236,7 @@ Public Class z_Communication
 
     Public Function SetExtendResponseTime(ByVal p_extendResponseTime As String) As Integer
         Dim result As Integer
-        result = (SetConfigValue(0, "ExtendResponceTime", p_extendResponseTime))
+        result = SetConfigValue(0, "ExtendResponceTime", p_extendResponseTime)
         If result < 0 Then Return result
 
         Return 0
@@ -1350,7 +1350,7 @@ Public Class z_Communication
         Dim result As Integer
         Dim returnedData As String = String.Empty
 
-        result = SendCommand("JournalStorageInfo", (p_journalType).ToString(), returnedData)
+        result = SendCommand("JournalStorageInfo", p_journalType.ToString(), returnedData)
         If result <> 0 Then Return result
 
         ' Field 0 is the number of business days and field 1 the number of journal lines.
@@ -1376,7 +1376,7 @@ Public Class z_Communication
         Dim result As Integer
         Dim returnedData As String = String.Empty
 
-        result = SendCommand("FileNameCount", (p_journalType).ToString() & vbTab & (p_indexComparison).ToString(), returnedData)
+        result = SendCommand("FileNameCount", p_journalType.ToString() & vbTab & p_indexComparison.ToString(), returnedData)
         If result <> 0 Then Return result
 
         ' The reply has five tab fields: raw record number, start index, end index, file name
@@ -1414,9 +1414,9 @@ Public Class z_Communication
             ' month and year. It is reordered to year, month, day, so files sort by date. The
             ' suffix is the line count from FileNameCount, padded to three digits (7 gives
             ' "007"). Counts above 999 just get longer.
-            p_filename = "BDT " & journalFileName.Substring(4, 4) & journalFileName.Substring(2, 2) & journalFileName.Substring(0, 2) & "_" & (journalLineCount).ToString("000") & ".txt"
+            p_filename = "BDT " & journalFileName.Substring(4, 4) & journalFileName.Substring(2, 2) & journalFileName.Substring(0, 2) & "_" & journalLineCount.ToString("000") & ".txt"
         ElseIf p_journalType = 2 Then
-            p_filename = "TXT " & journalFileName.Substring(4, 4) & journalFileName.Substring(2, 2) & journalFileName.Substring(0, 2) & "_" & (journalLineCount).ToString("000") & ".txt"
+            p_filename = "TXT " & journalFileName.Substring(4, 4) & journalFileName.Substring(2, 2) & journalFileName.Substring(0, 2) & "_" & journalLineCount.ToString("000") & ".txt"
         Else
             ' Journal types other than 1 or 2 are rejected only after FileNameCount has
             ' already been sent to the device.
@@ -1535,7 +1535,7 @@ Public Class z_Communication
         ' becomes -1234. CInt throws OverflowException when the scaled value is outside the
         ' Int32 range, so with 3 places any amount above 2,147,483.647 or below -2,147,483.648
         ' fails before the device is reached.
-        Return CInt(Math.Truncate(p_imputNumber * CDec(10 ^ (p_decimalPlaces))))
+        Return CInt(Math.Truncate(p_imputNumber * CDec(10 ^ p_decimalPlaces)))
     End Function
 
     Public Function FormatDecimalToString(ByVal p_imputNumber As Decimal) As String
