@@ -362,11 +362,7 @@ Partial Friend Module FiscalDriverModule
                 EX = Journal_Master_Save_AT_SAVINGPATH(RecordCount_Bytes_Master)
                 If EX.Result = False Then
                     Balance.IsWarning = True
-                    Const ZReportJournal_DeviceSuccessfullyDoneBut As String = "Z_Report_Journal Device successfully done, but "
-                    Const MessageText As String = " was unable to clear here! "
-                    Dim LocalizedDescription As String
-                    LocalizedDescription = TranslateText(ZReportJournal_DeviceSuccessfullyDoneBut)
-                    Balance.Description = LocalizedDescription & MessageText & EX.Description
+                    Balance.Description = TranslateText("Z_Report_Journal Device successfully done, but ") & " was unable to clear here! " & EX.Description
                 End If
 
                 StatusBar_Show("Export TXT journal", 0, False)
@@ -535,8 +531,6 @@ Partial Friend Module FiscalDriverModule
                 End If
 
 
-                Dim Unit As String
-
                 Dim PaymentData As String
                 Dim PaymentData_Complet As String = String.Empty
 
@@ -570,13 +564,9 @@ Partial Friend Module FiscalDriverModule
                 End If
 
 
-                Dim messageType1 As Integer
-                messageType1 = 4
-
-
                 ' Message type 4 with empty text is sent after the header line. The same call
                 ' follows Text_Before_Items.
-                ReturnCode = GalteDorFiscalUniversalDriver.PrintRecMessage(messageType1, String.Empty)
+                ReturnCode = GalteDorFiscalUniversalDriver.PrintRecMessage(4, String.Empty)
 
                 If ReturnCode <> 0 Then
                     With EX
@@ -594,8 +584,7 @@ Partial Friend Module FiscalDriverModule
                         Bill_Compute = mod_Exceptions.Get(EX)
                         Exit Do
                     End If
-                    messageType1 = 4
-                    ReturnCode = GalteDorFiscalUniversalDriver.PrintRecMessage(messageType1, String.Empty)
+                    ReturnCode = GalteDorFiscalUniversalDriver.PrintRecMessage(4, String.Empty)
                     If ReturnCode <> 0 Then
                         With EX
                             .Result = False
@@ -607,8 +596,6 @@ Partial Friend Module FiscalDriverModule
                     End If
                 End If
                 'Add Items ---------------------------------------------------------------------------------------------------
-                Dim Quant As Double
-                Dim hShortProduct As String
                 Dim PriceString As String
 
                 Dim PriceMain As String
@@ -630,8 +617,6 @@ Partial Friend Module FiscalDriverModule
                         Bill_Compute = mod_Exceptions.Get("ITEM_HAS_NO_COMPUTE_FLAG: " & Bill_Item.Name & "!", 0)
                         Exit Do
                     End If
-
-                    hShortProduct = Bill_Item.Name
 
                     ' Resolves the device VAT code into VatRate. The inputs are the item rate, the
                     ' VAT type setting, the returnable-package flag and the invoice flag.
@@ -662,7 +647,6 @@ Partial Friend Module FiscalDriverModule
                         End If
 
                     End If
-                    Quant = (Bill_Item.Amount)
                     Dim PriceUnit As String
 
 
@@ -681,15 +665,13 @@ Partial Friend Module FiscalDriverModule
 
                     End If
 
-                    Unit = (Bill_Item.Unit)
-
                     ' Cash_Writeoff and IncreaseReceipt items use sale type 3 with the absolute
                     ' quantity. All other items use type 1 with the quantity sign kept.
                     If Bill_Item.Item_Compute_Flag = enm_Item_Compute_Flag.Cash_Writeoff Or Bill_Item.Item_Compute_Flag = enm_Item_Compute_Flag.IncreaseReceipt Then
 
 
                         mod_Debug.Console._Write("Control Receipt item Data", String.Empty, "Task_Begin", cls_Console.enm_MessageTypes.Information, cls_Console.enm_CategoryTypes.FiscalModule)
-                        ReturnCode = GalteDorFiscalUniversalDriver.SaleItem(3, hShortProduct, mod_Numerics.Val(Of Decimal)(PriceMain), (Math.Abs(Quant)), VatRate, mod_Numerics.Val(Of Decimal)(PriceUnit), Unit, String.Empty, String.Empty)
+                        ReturnCode = GalteDorFiscalUniversalDriver.SaleItem(3, Bill_Item.Name, mod_Numerics.Val(Of Decimal)(PriceMain), Math.Abs(Bill_Item.Amount), VatRate, mod_Numerics.Val(Of Decimal)(PriceUnit), Bill_Item.Unit, String.Empty, String.Empty)
 
                         If ReturnCode <> 0 Then
 
@@ -701,7 +683,7 @@ Partial Friend Module FiscalDriverModule
                         End If
                     Else
                         mod_Debug.Console._Write("Test 1.21 Fiscal Bill Item Add  Msg handling", String.Empty, "Task_Begin", cls_Console.enm_MessageTypes.Information, cls_Console.enm_CategoryTypes.FiscalModule)
-                        ReturnCode = GalteDorFiscalUniversalDriver.SaleItem(1, hShortProduct, mod_Numerics.Val(Of Decimal)(PriceMain), (Quant), VatRate, mod_Numerics.Val(Of Decimal)(PriceUnit), Unit, String.Empty, String.Empty)
+                        ReturnCode = GalteDorFiscalUniversalDriver.SaleItem(1, Bill_Item.Name, mod_Numerics.Val(Of Decimal)(PriceMain), Bill_Item.Amount, VatRate, mod_Numerics.Val(Of Decimal)(PriceUnit), Bill_Item.Unit, String.Empty, String.Empty)
 
                         If ReturnCode <> 0 Then
 
@@ -800,35 +782,29 @@ Partial Friend Module FiscalDriverModule
                             PaymentType_Name = Left(PaymentType_Name, 25)
                         End If
 
-                        Dim PaymentMeansOfPayment As Integer
-                        PaymentMeansOfPayment = PaymentType_Item.MeansOfPayment_Number
-
                         If PaymentType_Item.Currency <> _OBERON_ApplicationSettings.Currency_Code Then
-                            Dim hg As String
-                            hg = String.Empty
-                            hg = Format_Point(PaymentType_Item.Price, 2, False)
-                            hg = InsertSpace(hg, 8, False, " ")
+                            String_LocalCurrency = Format_Point(PaymentType_Item.Price, 2, False)
+                            String_LocalCurrency = InsertSpace(String_LocalCurrency, 8, False, " ")
                             If PaymentType_Item.Compute_Mode = Fiscal_Bill_PaymentType.enumBill_Compute_Mode.RoundOnly_CurrencyPayment Then
-                                hg = hg & "      "
+                                String_LocalCurrency = String_LocalCurrency & "      "
                             Else
-                                hg = hg & " " & PaymentType_Item.Currency
+                                String_LocalCurrency = String_LocalCurrency & " " & PaymentType_Item.Currency
                             End If
                             If PaymentType_Item.Compute_Mode = Fiscal_Bill_PaymentType.enumBill_Compute_Mode.RoundOnly_CurrencyPayment Then
-                                hg = hg & "  x"
-                                hg = hg & Format_Point(PaymentType_Item.Currency_Amout, 0, False) & "  " & PaymentType_Item.Currency & " = "
-                                hg = hg & Format_Point(PaymentType_Item.Currency_ExchangeRate, 2, False) & " " & _OBERON_ApplicationSettings.Currency_Code
+                                String_LocalCurrency = String_LocalCurrency & "  x"
+                                String_LocalCurrency = String_LocalCurrency & Format_Point(PaymentType_Item.Currency_Amout, 0, False) & "  " & PaymentType_Item.Currency & " = "
+                                String_LocalCurrency = String_LocalCurrency & Format_Point(PaymentType_Item.Currency_ExchangeRate, 2, False) & " " & _OBERON_ApplicationSettings.Currency_Code
                             Else
-                                hg = hg & "    x"
-                                hg = hg & Format_Point(PaymentType_Item.Currency_Amout, 0, False) & " " & _OBERON_ApplicationSettings.Currency_Code & " = "
-                                hg = hg & Format_Point(PaymentType_Item.Currency_ExchangeRate, 4, False) & " " & PaymentType_Item.Currency
+                                String_LocalCurrency = String_LocalCurrency & "    x"
+                                String_LocalCurrency = String_LocalCurrency & Format_Point(PaymentType_Item.Currency_Amout, 0, False) & " " & _OBERON_ApplicationSettings.Currency_Code & " = "
+                                String_LocalCurrency = String_LocalCurrency & Format_Point(PaymentType_Item.Currency_ExchangeRate, 4, False) & " " & PaymentType_Item.Currency
                             End If
-                            String_LocalCurrency = hg
                         End If
 
                         mod_Debug.Console._Write("Fiscal Invoice Receipt payment", String.Empty, "Task_Begin", cls_Console.enm_MessageTypes.Information, cls_Console.enm_CategoryTypes.FiscalModule)
                         ReturnCode = GalteDorFiscalUniversalDriver.Payment(mod_Numerics.Val(Of Decimal)(TotalString), _
                                                                        mod_Numerics.Val(Of Decimal)(SumToPayStr), _
-                                                                       PaymentMeansOfPayment, _
+                                                                       PaymentType_Item.MeansOfPayment_Number, _
                                                                        PaymentType_Name, String.Empty, String.Empty)
 
                         If ReturnCode <> 0 Then
@@ -1465,15 +1441,14 @@ Partial Friend Module FiscalDriverModule
                 Case Driver_Common.enm_Fiskal_Document_Copy.AtTheZNumber
 
                     Dim AFplus_TimeMark As Date
-                    Dim ReturnCode1 As Integer
 
                     ' Reads the device time mark of type 2, then prints through the non-fiscal
                     ' Id11 variant using that time in place of Date_Time.
-                    ReturnCode1 = GalteDorFiscalUniversalDriver.GetDateTime(2, AFplus_TimeMark)
-                    If ReturnCode1 <> 0 Then
+                    ReturnCode = GalteDorFiscalUniversalDriver.GetDateTime(2, AFplus_TimeMark)
+                    If ReturnCode <> 0 Then
                         EX.Result = False
-                        EX.ErrNumber = ReturnCode1
-                        EX.Description = "Device error: " & CStr(ReturnCode1) & " - " & GalteDorFiscalUniversalDriver.GetErrorString(ReturnCode1)
+                        EX.ErrNumber = ReturnCode
+                        EX.Description = "Device error: " & CStr(ReturnCode) & " - " & GalteDorFiscalUniversalDriver.GetErrorString(ReturnCode)
                         Return mod_Exceptions.Get(EX)
                     End If
 

@@ -490,10 +490,9 @@ Public Class z_Communication
         Select Case m_deviceStateNumber
             Case 1 'No error, no aborting is needed.
             Case 2, 3, 4, 5
-                Dim result As DialogResult
                 ' MessageBox.Show is modal, so Open blocks here until the user closes the box.
                 ' It must run on a thread that can show UI.
-                result = MessageBox.Show("Ирнэ тайлан илгээнэ үү." & "Extended network time: " & m_deviceStateNumber & "-" & GetFiscalPrinterStateDescription(m_deviceStateNumber) & ".", "Sundry Analytic Report", MessageBoxButtons.OK, MessageBoxIcon.Error, MessageBoxDefaultButton.Button1)
+                MessageBox.Show("Ирнэ тайлан илгээнэ үү." & "Extended network time: " & m_deviceStateNumber & "-" & GetFiscalPrinterStateDescription(m_deviceStateNumber) & ".", "Sundry Analytic Report", MessageBoxButtons.OK, MessageBoxIcon.Error, MessageBoxDefaultButton.Button1)
                 returnValue = AbortCommand()
                 If returnValue <> 0 Then Return returnValue
 
@@ -503,9 +502,9 @@ Public Class z_Communication
                 ' Whatever the state after the abort, Open continues. The second message only
                 ' reports the outcome.
                 If m_deviceStateNumber = 1 Then
-                    result = MessageBox.Show("Ирнэ тайлан амжилттай илгээгдлээ.", "HELLO", MessageBoxButtons.OK, MessageBoxIcon.Information, MessageBoxDefaultButton.Button1)
+                    MessageBox.Show("Ирнэ тайлан амжилттай илгээгдлээ.", "HELLO", MessageBoxButtons.OK, MessageBoxIcon.Information, MessageBoxDefaultButton.Button1)
                 Else
-                    result = MessageBox.Show("Extended network time: " & m_deviceStateNumber & "-" & GetFiscalPrinterStateDescription(m_deviceStateNumber) & ".", "Sundry Analytic Report", MessageBoxButtons.OK, MessageBoxIcon.Error, MessageBoxDefaultButton.Button1)
+                    MessageBox.Show("Extended network time: " & m_deviceStateNumber & "-" & GetFiscalPrinterStateDescription(m_deviceStateNumber) & ".", "Sundry Analytic Report", MessageBoxButtons.OK, MessageBoxIcon.Error, MessageBoxDefaultButton.Button1)
                 End If
             Case 6 'Tax period ends
             Case 7 'Layer error
@@ -772,11 +771,8 @@ Public Class z_Communication
     Public Function PrintDuplicateReceipt() As Integer
         Dim result As Integer
         Dim returnedData As String = String.Empty
-        Dim command As String
 
-        command = "PrintDuplicateLast"
-
-        result = SendCommand(command, String.Empty, returnedData)
+        result = SendCommand("PrintDuplicateLast", String.Empty, returnedData)
         If result <> 0 Then Return result
 
         Return 0
@@ -785,11 +781,8 @@ Public Class z_Communication
     Public Function VoidReceipt() As Integer
         Dim result As Integer
         Dim returnedData As String = String.Empty
-        Dim command As String
 
-        command = "VoidReceipt"
-
-        result = SendCommand(command, String.Empty, returnedData)
+        result = SendCommand("VoidReceipt", String.Empty, returnedData)
         If result <> 0 Then Return result
 
         Return 0
@@ -1160,20 +1153,10 @@ Public Class z_Communication
         Dim result As Integer
         Dim returnedData As String = String.Empty
 
-        Dim params As String
-        Dim day = p_dateTime.Day
-        Dim year = p_dateTime.Year
-        Dim month = p_dateTime.Month
-        Dim hour = p_dateTime.Hour
-        Dim minutes = p_dateTime.Minute
-
-
         ' The layout is day, month, four-digit year, hour and minute with no separators, 12
         ' characters in all, the same as GetDateTime reads. Seconds are not sent.
         ' The year is not padded, so only four-digit years keep the length at 12.
-        params = day.ToString("00") & month.ToString("00") & year.ToString & hour.ToString("00") & minutes.ToString("00")
-
-        result = SendCommand("SetDateTime", params, returnedData)
+        result = SendCommand("SetDateTime", p_dateTime.Day.ToString("00") & p_dateTime.Month.ToString("00") & p_dateTime.Year.ToString & p_dateTime.Hour.ToString("00") & p_dateTime.Minute.ToString("00"), returnedData)
         If result <> 0 Then Return result
 
         Return 0
@@ -1539,13 +1522,11 @@ Public Class z_Communication
     End Function
 
     Public Function FormatDecimalToString(ByVal p_imputNumber As Decimal) As String
-        Dim temp As String
         ' The "f" format with the invariant culture always gives two decimals and a dot
         ' separator, whatever the machine's regional settings are. For example, 1234.5 becomes
         ' "1234.50". Extra decimals are rounded to two, not truncated as in
         ' FormatDecimalToInt.
-        temp = p_imputNumber.ToString("f", System.Globalization.CultureInfo.InvariantCulture)
-        Return (temp)
+        Return p_imputNumber.ToString("f", System.Globalization.CultureInfo.InvariantCulture)
     End Function
 
     Friend Function GetPrinterFlagCode(ByRef p_value As Integer) As Integer
