@@ -708,10 +708,9 @@ Partial Friend Module FiscalDriverModule
                     End If
 
 
-                    ' Discount = 0 = False means a nonzero discount. Only Cash_Receipt items get
-                    ' the separate adjustment line, which matches the undiscounted price sent for
-                    ' them above.
-                    If Bill_Item.Item_Compute_Flag = enm_Item_Compute_Flag.Cash_Receipt And Bill_Item.Discount = 0 = False Then
+                    ' Only discounted Cash_Receipt items get the separate adjustment line, which
+                    ' matches the undiscounted price sent for them above.
+                    If Bill_Item.Item_Compute_Flag = enm_Item_Compute_Flag.Cash_Receipt And Bill_Item.Discount <> 0 Then
                         Dim RowText As String
                         Dim RowPrice As String
                         ' The adjustment text holds the discount percentage, the unit and the
@@ -1498,16 +1497,16 @@ Partial Friend Module FiscalDriverModule
 
             ' An empty or Nothing text prints nothing and still returns Result True.
             If Lines <> Nothing Then
-                If Lines.Length = 0 <> True Then
+                If Lines.Length <> 0 Then
                     Dim ReturnCode As Integer
-                    Dim Line__ As String = Lines
+                    Dim Lines_WithPaperFeed As String = Lines
 
                     '------- Prepare lines for printing -------
                     ' Add empty lines 
                     If Fiscal_Printer.PaperFeedLines > 0 Then
                         Dim ii As Integer
                         For ii = 1 To Fiscal_Printer.PaperFeedLines
-                            Line__ = Line__ & vbNewLine
+                            Lines_WithPaperFeed = Lines_WithPaperFeed & vbNewLine
                         Next
                     End If
                     Dim PrintText() As String
@@ -1532,9 +1531,9 @@ Partial Friend Module FiscalDriverModule
 
                         ' Empty pieces, such as the one after a trailing line break, are skipped
                         ' rather than printed as blank lines.
-                        If (PrintText(Counter) = Nothing = False) Then
+                        If PrintText(Counter) <> Nothing Then
 
-                            If (PrintText(Counter).Length = 0 = False) Then
+                            If PrintText(Counter).Length <> 0 Then
                                 Dim S As String
                                 S = PrintText(Counter)
 
@@ -1545,7 +1544,7 @@ Partial Friend Module FiscalDriverModule
                                 ' return alone.
                                 S = S.Replace(vbCrLf, "")
                                 S = S.Replace(vbLf, "")
-                                If S.Length = 0 = False Then
+                                If S.Length <> 0 Then
                                     ReturnCode = GalteDorFiscalUniversalDriver.PrintNormal(S)
                                 End If
 
