@@ -714,8 +714,8 @@ Partial Friend Module FiscalDriverModule
                         Dim RowText As String
                         Dim RowPrice As String
                         ' The adjustment text holds the discount percentage, the unit and the
-                        ' discounted unit price with 3 decimals.
-                        RowText = Format_Point(Bill_Item.Discount, 2, False) & " %  " & Bill_Item.Unit & "  x" & Format_Point(Bill_Item.Price_WithVAT_Unit, 3, False)
+                        ' discounted unit price with the decimals of unit prices.
+                        RowText = Format_Point(Bill_Item.Discount, 2, False) & " %  " & Bill_Item.Unit & "  x" & Format_Point(Bill_Item.Price_WithVAT_Unit, Fiscal_Data.Fiscal_Const.DecimalPlace_PriceUnit, False)
                         ' The adjustment amount is the gap between the undiscounted and discounted
                         ' totals, taken as an absolute value.
                         RowPrice = Format_Point(Math.Abs(Bill_Item.Price_WithVAT_WithoutDiscount - Bill_Item.Price_WithVAT), 3, False)
