@@ -183,7 +183,7 @@ Partial Friend Module FiscalDriverModule
             ' line be kept.
             On Error Resume Next 'Do Not Delete
 
-            Dim U As Integer
+            Dim ReturnCode As Integer
             Dim EX As mod_Exceptions.ExaException = mod_Exceptions.GetDefault
             Balance = mod_Exceptions.GetDefault
             With EX
@@ -202,12 +202,12 @@ Partial Friend Module FiscalDriverModule
             Dim RecordCount_Bytes_Master As Integer = 0
             ' The journal size in bytes is taken before the report runs. After a Z report the same
             ' count is passed to Journal_Master_Save_AT_SAVINGPATH.
-            U = GalteDorFiscalUniversalDriver.GetJournalStorageInfo(1, RecordCount_Master, RecordCount_Bytes_Master)
-            If U <> 0 Then
+            ReturnCode = GalteDorFiscalUniversalDriver.GetJournalStorageInfo(1, RecordCount_Master, RecordCount_Bytes_Master)
+            If ReturnCode <> 0 Then
                 With EX
                     .Result = False
-                    .ErrNumber = U
-                    .Description = "Device error: " & CStr(U) & " - " & GalteDorFiscalUniversalDriver.GetErrorString(U)
+                    .ErrNumber = ReturnCode
+                    .Description = "Device error: " & CStr(ReturnCode) & " - " & GalteDorFiscalUniversalDriver.GetErrorString(ReturnCode)
                     Return mod_Exceptions.Get(EX)
                 End With
             End If
@@ -220,23 +220,23 @@ Partial Friend Module FiscalDriverModule
                     Call mod_Debug.Console._Write("enm_Fiscal_Balance.X", String.Empty, "Task_Begin", cls_Console.enm_MessageTypes.Information, cls_Console.enm_CategoryTypes.FiscalModule)
                     ' The X report and the Z report both go through EndOfDay. Only the argument
                     ' differs: "0" here and "1" for Z.
-                    U = GalteDorFiscalUniversalDriver.EndOfDay("0")
-                    If U <> 0 Then
+                    ReturnCode = GalteDorFiscalUniversalDriver.EndOfDay("0")
+                    If ReturnCode <> 0 Then
 
                         EX.Result = False
-                        EX.ErrNumber = U
-                        EX.Description = "Device error: " & CStr(U) & " - " & GalteDorFiscalUniversalDriver.GetErrorString(U)
+                        EX.ErrNumber = ReturnCode
+                        EX.Description = "Device error: " & CStr(ReturnCode) & " - " & GalteDorFiscalUniversalDriver.GetErrorString(ReturnCode)
                         Return mod_Exceptions.Get(EX)
                     End If
                 Case Driver_Common.enm_Fiscal_Balance.Z
                     StatusBar_Show("enm_Fiscal_Balance.Z", 0, False)
                     Call mod_Debug.Console._Write("enm_Fiscal_Balance.Z", String.Empty, "Task_Begin", cls_Console.enm_MessageTypes.Information, cls_Console.enm_CategoryTypes.FiscalModule)
-                    U = GalteDorFiscalUniversalDriver.EndOfDay("1")
-                    If U <> 0 Then
+                    ReturnCode = GalteDorFiscalUniversalDriver.EndOfDay("1")
+                    If ReturnCode <> 0 Then
                         With EX
                             .Result = False
-                            .ErrNumber = U
-                            .Description = "Device error: " & CStr(U) & " - " & GalteDorFiscalUniversalDriver.GetErrorString(U)
+                            .ErrNumber = ReturnCode
+                            .Description = "Device error: " & CStr(ReturnCode) & " - " & GalteDorFiscalUniversalDriver.GetErrorString(ReturnCode)
                             Return mod_Exceptions.Get(EX)
                         End With
                     End If
@@ -259,12 +259,12 @@ Partial Friend Module FiscalDriverModule
                     Else
                         Report_Format = 2
                     End If
-                    U = GalteDorFiscalUniversalDriver.PrintReport(2, Report_Format, sDate0, sDate1)
-                    If U <> 0 Then
+                    ReturnCode = GalteDorFiscalUniversalDriver.PrintReport(2, Report_Format, sDate0, sDate1)
+                    If ReturnCode <> 0 Then
                         With EX
                             .Result = False
-                            .ErrNumber = U
-                            .Description = "Device error: " & CStr(U) & " - " & GalteDorFiscalUniversalDriver.GetErrorString(U)
+                            .ErrNumber = ReturnCode
+                            .Description = "Device error: " & CStr(ReturnCode) & " - " & GalteDorFiscalUniversalDriver.GetErrorString(ReturnCode)
                             Return mod_Exceptions.Get(EX)
                         End With
                     End If
@@ -280,12 +280,12 @@ Partial Friend Module FiscalDriverModule
 
                     ' Same date range as the interval-by-date report, but the format is always 1
                     ' and not chosen by IsBelgrade.
-                    U = GalteDorFiscalUniversalDriver.PrintReport(2, 1, sDate0, sDate1)
-                    If U <> 0 Then
+                    ReturnCode = GalteDorFiscalUniversalDriver.PrintReport(2, 1, sDate0, sDate1)
+                    If ReturnCode <> 0 Then
                         With EX
                             .Result = False
-                            .ErrNumber = U
-                            .Description = "Device error: " & CStr(U) & " - " & GalteDorFiscalUniversalDriver.GetErrorString(U)
+                            .ErrNumber = ReturnCode
+                            .Description = "Device error: " & CStr(ReturnCode) & " - " & GalteDorFiscalUniversalDriver.GetErrorString(ReturnCode)
                             Return mod_Exceptions.Get(EX)
                         End With
                     End If
@@ -302,12 +302,12 @@ Partial Friend Module FiscalDriverModule
                         Report_Format = 2
                     End If
 
-                    U = GalteDorFiscalUniversalDriver.PrintReport(1, Report_Format, BalanceDescription, BalanceDescriptionAdditional)  '1=by Z number, 2=short  3= business detailed 4=fiscal detailed
-                    If U <> 0 Then
+                    ReturnCode = GalteDorFiscalUniversalDriver.PrintReport(1, Report_Format, BalanceDescription, BalanceDescriptionAdditional)  '1=by Z number, 2=short  3= business detailed 4=fiscal detailed
+                    If ReturnCode <> 0 Then
                         With EX
                             .Result = False
-                            .ErrNumber = U
-                            .Description = "Device error: " & CStr(U) & " - " & GalteDorFiscalUniversalDriver.GetErrorString(U)
+                            .ErrNumber = ReturnCode
+                            .Description = "Device error: " & CStr(ReturnCode) & " - " & GalteDorFiscalUniversalDriver.GetErrorString(ReturnCode)
                             Return mod_Exceptions.Get(EX)
                         End With
                     End If
@@ -317,12 +317,12 @@ Partial Friend Module FiscalDriverModule
                     Call mod_Debug.Console._Write("enm_Fiscal_Balance.PeriodicReportByNumbers", String.Empty, "Task_Begin", cls_Console.enm_MessageTypes.Information, cls_Console.enm_CategoryTypes.FiscalModule)
 
                     ' Same Z-number range as PeriodicReportByNumbers, but the format is always 1.
-                    U = GalteDorFiscalUniversalDriver.PrintReport(1, 1, BalanceDescription, BalanceDescriptionAdditional)
-                    If U <> 0 Then
+                    ReturnCode = GalteDorFiscalUniversalDriver.PrintReport(1, 1, BalanceDescription, BalanceDescriptionAdditional)
+                    If ReturnCode <> 0 Then
                         With EX
                             .Result = False
-                            .ErrNumber = U
-                            .Description = "Device error: " & CStr(U) & " - " & GalteDorFiscalUniversalDriver.GetErrorString(U)
+                            .ErrNumber = ReturnCode
+                            .Description = "Device error: " & CStr(ReturnCode) & " - " & GalteDorFiscalUniversalDriver.GetErrorString(ReturnCode)
                             Return mod_Exceptions.Get(EX)
                         End With
                     End If
@@ -340,14 +340,14 @@ Partial Friend Module FiscalDriverModule
             Do
                 Pause(1000)
 
-                U = GalteDorFiscalUniversalDriver.GetFiscalPrinterState
+                ReturnCode = GalteDorFiscalUniversalDriver.GetFiscalPrinterState
 
-                If U <> 0 Then
-                    If U <> 207 Then
+                If ReturnCode <> 0 Then
+                    If ReturnCode <> 207 Then
                         With EX
                             .Result = False
-                            .ErrNumber = U
-                            .Description = "GetFiscalPrinterState error: " & CStr(U) & " - " & GalteDorFiscalUniversalDriver.GetErrorString(U)
+                            .ErrNumber = ReturnCode
+                            .Description = "GetFiscalPrinterState error: " & CStr(ReturnCode) & " - " & GalteDorFiscalUniversalDriver.GetErrorString(ReturnCode)
                             Return mod_Exceptions.Get(EX)
                         End With
                     End If
@@ -366,33 +366,33 @@ Partial Friend Module FiscalDriverModule
                 End If
 
                 StatusBar_Show("Export TXT journal", 0, False)
-                U = GalteDorFiscalUniversalDriver.ExportTxtJournal
-                If U <> 0 Then
+                ReturnCode = GalteDorFiscalUniversalDriver.ExportTxtJournal
+                If ReturnCode <> 0 Then
                     EX.IsWarning = True
-                    EX.Description = Balance.Description & "ExportTxtJournal error: " & CStr(U) & " - " & GalteDorFiscalUniversalDriver.GetErrorString(U)
+                    EX.Description = Balance.Description & "ExportTxtJournal error: " & CStr(ReturnCode) & " - " & GalteDorFiscalUniversalDriver.GetErrorString(ReturnCode)
                     Balance = mod_Exceptions.Get(EX)
                 End If
 
                 StatusBar_Show("Export BIN journal", 0, False)
-                U = GalteDorFiscalUniversalDriver.ExportBinJournal
-                If U <> 0 Then
+                ReturnCode = GalteDorFiscalUniversalDriver.ExportBinJournal
+                If ReturnCode <> 0 Then
                     EX.IsWarning = True
-                    EX.Description = Balance.Description & "ExportBinJournal error: " & CStr(U) & " - " & GalteDorFiscalUniversalDriver.GetErrorString(U)
+                    EX.Description = Balance.Description & "ExportBinJournal error: " & CStr(ReturnCode) & " - " & GalteDorFiscalUniversalDriver.GetErrorString(ReturnCode)
                     Balance = mod_Exceptions.Get(EX)
                 End If
 
                 StatusBar_Show("Clear journal", 0, False)
-                U = GalteDorFiscalUniversalDriver.ClearTxtJournal
-                If U <> 0 Then
+                ReturnCode = GalteDorFiscalUniversalDriver.ClearTxtJournal
+                If ReturnCode <> 0 Then
                     EX.IsWarning = True
-                    EX.Description = Balance.Description & "ClearTxtJournal error: " & CStr(U) & " - " & GalteDorFiscalUniversalDriver.GetErrorString(U)
+                    EX.Description = Balance.Description & "ClearTxtJournal error: " & CStr(ReturnCode) & " - " & GalteDorFiscalUniversalDriver.GetErrorString(ReturnCode)
                     Balance = mod_Exceptions.Get(EX)
                 End If
 
-                U = GalteDorFiscalUniversalDriver.ClearBinJournal
-                If U <> 0 Then
+                ReturnCode = GalteDorFiscalUniversalDriver.ClearBinJournal
+                If ReturnCode <> 0 Then
                     EX.IsWarning = True
-                    EX.Description = Balance.Description & "ClearBinJournal error: " & CStr(U) & " - " & GalteDorFiscalUniversalDriver.GetErrorString(U)
+                    EX.Description = Balance.Description & "ClearBinJournal error: " & CStr(ReturnCode) & " - " & GalteDorFiscalUniversalDriver.GetErrorString(ReturnCode)
                     Balance = mod_Exceptions.Get(EX)
                 End If
             End If
